@@ -68,7 +68,7 @@ Friend Class Encoding
 		Dim s0pos As Long
 		
 		s0pos = 0
-		sOutput = New String(" ", Len(sEncoded) \ 4 * 3)
+		sOutput = New String(" ", (Len(sEncoded) \ 4) * 3)
 		iByte = 0 'next byte in bBytes()
 		
 		

@@ -1,0 +1,52 @@
+Imports System.Diagnostics
+Imports System.IO
+Imports System.Net.Sockets
+Imports System.Threading
+Imports Xunit
+
+''' <summary>
+''' Runs the master-server stand-in (stubs/MasterServer) for the tests that talk to it, and keeps
+''' what it prints.
+''' </summary>
+Public Class MasterServerFixture
+    Implements IDisposable
+
+    Private m_Process As Process
+    Public ReadOnly Output As New System.Collections.Concurrent.ConcurrentQueue(Of String)
+
+    Public Sub New()
+        m_Process = New Process()
+        m_Process.StartInfo = New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "MasterServer.exe") & """")
+        m_Process.StartInfo.UseShellExecute = False
+        m_Process.StartInfo.RedirectStandardOutput = True
+        AddHandler m_Process.OutputDataReceived, Sub(s, e) If e.Data IsNot Nothing Then Output.Enqueue(e.Data)
+        m_Process.Start()
+        m_Process.BeginOutputReadLine()
+        For i As Integer = 1 To 100
+            If Output.Count > 0 Then Exit For
+            Thread.Sleep(100)
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Waits until the stand-in has printed a line holding the text.
+    ''' </summary>
+    Public Function Printed(ByVal Text As String) As Boolean
+        For i As Integer = 1 To 50
+            If Output.Any(Function(s) s.Contains(Text)) Then Return True
+            Thread.Sleep(100)
+        Next
+        Return False
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        m_Process.Kill()
+        m_Process.WaitForExit()
+    End Sub
+
+End Class
+
+<CollectionDefinition("MasterServer")>
+Public Class MasterServerCollection
+    Implements ICollectionFixture(Of MasterServerFixture)
+End Class
