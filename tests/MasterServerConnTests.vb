@@ -1,7 +1,7 @@
 Imports Xunit
 Imports ZalveDor.MasterServer.Conn
 
-<Collection("MasterServer")>
+<Collection("MachineState")>
 Public Class MasterServerConnTests
 
     Private m_Server As MasterServerFixture

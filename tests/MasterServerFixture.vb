@@ -46,7 +46,34 @@ Public Class MasterServerFixture
 
 End Class
 
-<CollectionDefinition("MasterServer")>
-Public Class MasterServerCollection
-    Implements ICollectionFixture(Of MasterServerFixture)
+''' <summary>
+''' Keeps the machine's licence store as the tests found it: saved first, put back at the end.
+''' </summary>
+Public Class LicenseStoreFixture
+    Implements IDisposable
+
+    Private m_Saved() As Byte
+
+    Public Sub New()
+        If File.Exists(ZalveDor.License.ClassOne.FileName) Then m_Saved = File.ReadAllBytes(ZalveDor.License.ClassOne.FileName)
+        Clear()
+    End Sub
+
+    Public Sub Clear()
+        If File.Exists(ZalveDor.License.ClassOne.FileName) Then File.Delete(ZalveDor.License.ClassOne.FileName)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Clear()
+        If m_Saved IsNot Nothing Then File.WriteAllBytes(ZalveDor.License.ClassOne.FileName, m_Saved)
+    End Sub
+
+End Class
+
+''' <summary>
+''' The tests that share the master-server stand-in or the machine's licence store run one at a time.
+''' </summary>
+<CollectionDefinition("MachineState")>
+Public Class MachineStateCollection
+    Implements ICollectionFixture(Of MasterServerFixture), ICollectionFixture(Of LicenseStoreFixture)
 End Class

@@ -25,6 +25,16 @@ Public Class Main
         ProductActivateIdStatus = 0
         ProductActivateStatus = 1
     End Enum
+    ''' <summary>
+    ''' LicenseQty values that limit where a product runs; the service lets 99 run anywhere.
+    ''' </summary>
+    Public Enum LicenseEnum As Integer
+        isWinXPBasic = 1
+        isTSAppCompat = 2
+    End Enum
+    Public Enum ProductIdEnum As Short
+        isSolidAudit_TS = 2
+    End Enum
     Private m_ProductName As String
 
     ''' <summary>

@@ -168,6 +168,62 @@ Friend Class License
         End If
     End Function
 
+    ''' <summary>
+    ''' Blocked first, then no machine ID stored, then a machine ID of another machine (the Trial ID while
+    ''' the trial runs, the License ID after it ended), then the trial, out of it once its end has
+    ''' passed by the clock or by the last-run stamp; otherwise licensed.
+    ''' </summary>
+    Friend ReadOnly Property Status() As Main.StatusEnum
+        Get
+            If oClassONE.ProductActivateStatus = BLOCK_CODE_LICENSE Then Return Main.StatusEnum.isBlockedSE
+            If oClassONE.LicensedUniqueMachineId = Nothing Then Return Main.StatusEnum.isNotInitializedSE
+            If oClassONE.LicensedUniqueMachineId <> UniqueIdComputer(CUIDType(oClassONE.TrialTimeout > 0)) Then Return Main.StatusEnum.isChangedCuidSE
+            If oClassONE.TrialTimeout > 0 Then
+                If Now > oClassONE.DateStampTrialEnd Or oClassONE.DateStampLastRun > oClassONE.DateStampTrialEnd Then
+                    Return Main.StatusEnum.isOutOfTrialSE
+                End If
+                Return Main.StatusEnum.isTrialModeSE
+            End If
+            Return Main.StatusEnum.isLicensedSE
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Asks the master server and stores its answer as the setters do; a blocked answer goes through
+    ''' BlockLicenseStatus. A refusal comes back as the server's GeneralException.
+    ''' </summary>
+    Friend Sub StatusMaster(ByVal RequestMode As Main.StatusMasterEnum, ByVal TrialMode As Boolean)
+        Dim oMasterServerConn As New ZalveDor.MasterServer.Conn.Main("XXX")
+        Dim UniqueMachineId As String = UniqueIdComputer(CUIDType(TrialMode))
+
+        Call oMasterServerConn.Connect()
+        Try
+            Select Case RequestMode
+                Case Main.StatusMasterEnum.ProductActivateIdStatus
+                    Call oMasterServerConn.CheckLicenseStatus(oClassONE.IdProduct, UniqueMachineId, TrialMode)
+                Case Main.StatusMasterEnum.ProductActivateStatus
+                    Call oMasterServerConn.RequestActivateStatus(Common.Id_ProductType, oClassONE.ProductKey, UniqueMachineId)
+            End Select
+
+            If CInt(oMasterServerConn(0)) = BLOCK_CODE_LICENSE Then
+                Call BlockLicenseStatus()
+            Else
+                oClassONE.ProductActivateStatus = CInt(oMasterServerConn(0))
+                If RequestMode = Main.StatusMasterEnum.ProductActivateIdStatus Then
+                    oClassONE.ProductUserLicenseQty = CInt(oMasterServerConn(1))
+                End If
+                Call oClassONE.SaveData()
+            End If
+        Finally
+            Call oMasterServerConn.Disconnect()
+        End Try
+    End Sub
+
+    Private Function CUIDType(ByVal TrialMode As Boolean) As MachineInfo.Main.GetUniqueIDTypeEnum
+        If TrialMode Then Return MachineInfo.Main.GetUniqueIDTypeEnum.Trial
+        Return MachineInfo.Main.GetUniqueIDTypeEnum.License
+    End Function
+
 End Class
 
 Friend Module Common
