@@ -18,6 +18,16 @@ Public Enum WTS_CONNECTSTATE_CLASS
 End Enum
 
 
+''' <summary>
+''' Image indexes of the session icons the admin console shows.
+''' </summary>
+Public Enum ImageListEnum
+    Booked = 0
+    Quoted = 1
+    Sold = 2
+End Enum
+
+
 Public Class ClientSession
     Private mSessionID As Integer
     Private mWinStationName As String

@@ -36,11 +36,11 @@ Module Common
             ' A missing key and a missing "Language" value both fall back to English.
             Dim RegKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\ZalveDor\SolidAuditTS")
             If Not RegKey Is Nothing Then
-                Dim LangValue As Integer = CInt(RegKey.GetValue("Language", Remoting.Main.LanguageSelectEnum.English))
+                Dim LangValue As Integer = CInt(RegKey.GetValue("Language", Remoting.Main.LanguageSelectEnum.EnglishLS))
                 RegKey.Close()
                 Return CType(LangValue, Remoting.Main.LanguageSelectEnum)
             Else
-                Return Remoting.Main.LanguageSelectEnum.English
+                Return Remoting.Main.LanguageSelectEnum.EnglishLS
             End If
         End Get
         Set(ByVal Value As Remoting.Main.LanguageSelectEnum)

@@ -15,9 +15,9 @@ Public Class Logger
     Private oConnections As New Collection
 
     Public Sub StartLog()
-        If Common.gConfig.EventLoggerMode(EventLoggerTypeEnum.Text) Then
+        If Common.object1.EventLoggerMode(EventLoggerTypeEnum.TextLoggerELT) Then
             Try
-                StartModule(EventLoggerTypeEnum.Text)
+                StartModule(EventLoggerTypeEnum.TextLoggerELT)
             Catch ex As System.IO.IOException
                 TraceLog.TraceEvent("Failed to Start module: Text Logger Skipped...", 5, TraceLog.EventTypeEnum.vbLogEventTypeError)
                 ExceptionHandler.HandleException(ex, "Logger.StartLog")
@@ -32,8 +32,8 @@ Public Class Logger
     End Sub
 
     Public Sub StopLog()
-        If Common.gConfig.EventLoggerMode(EventLoggerTypeEnum.Text) Then
-            StopModule(EventLoggerTypeEnum.Text)
+        If Common.object1.EventLoggerMode(EventLoggerTypeEnum.TextLoggerELT) Then
+            StopModule(EventLoggerTypeEnum.TextLoggerELT)
         Else
             TraceLog.TraceEvent("Skipped Stop module: Text Logger...", 2, TraceLog.EventTypeEnum.vbLogEventTypeWarning)
         End If
@@ -43,8 +43,8 @@ Public Class Logger
 
     Public Sub StartModule(ByVal EventTypeLog As EventLoggerTypeEnum)
         Select Case EventTypeLog
-            Case EventLoggerTypeEnum.Text
-                TextLogger.TextLogger.PathToLog = Common.gConfig.TextEventLoggerPath
+            Case EventLoggerTypeEnum.TextLoggerELT
+                TextLogger.TextLogger.PathToLog = Common.object1.TextEventLoggerPath
                 TraceLog.TraceEvent("Starting module: Text Logger...", 5, TraceLog.EventTypeEnum.vbLogEventTypeInformation)
                 TextLogger.TextLogger.StartTextLogger()
                 TraceLog.TraceEvent("Started module: Text Logger (Path: " & TextLogger.TextLogger.PathToLog & " )", 5, TraceLog.EventTypeEnum.vbLogEventTypeInformation)
@@ -53,7 +53,7 @@ Public Class Logger
 
     Public Sub StopModule(ByVal EventTypeLog As EventLoggerTypeEnum)
         Select Case EventTypeLog
-            Case EventLoggerTypeEnum.Text
+            Case EventLoggerTypeEnum.TextLoggerELT
                 TraceLog.TraceEvent("Stopping module: Text Logger...", 5, TraceLog.EventTypeEnum.vbLogEventTypeInformation)
                 mTextLogger.StopTextLogger()
                 TraceLog.TraceEvent("Stopped module: Text Logger (Path: " & TextLogger.TextLogger.PathToLog & " )", 5, TraceLog.EventTypeEnum.vbLogEventTypeInformation)

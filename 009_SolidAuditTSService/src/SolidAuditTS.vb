@@ -65,6 +65,10 @@ Partial Public Class SolidAuditTS
 
 #End Region
 
+    ' Where the admin console finds the remoting object: tcp://<server>:9950/SolidAuditTS.rem
+    Private Const REMOTING_PORT As Integer = 9950
+    Private Const REMOTING_URI As String = "SolidAuditTS.rem"
+
     Shared bClossing As Boolean
     Dim oThreadLicenseCheck As Thread
 
@@ -168,6 +172,68 @@ Partial Public Class SolidAuditTS
 
         End Select
 
+    End Sub
+
+    ''' <summary>
+    ''' Startup order: trace switch, machine facts for error reports, resources, then the licence
+    ''' check. A refusal is reported and the service stops itself before anything that needs the
+    ''' database or Terminal Services runs. Then the database, the Terminal Server handle, the
+    ''' remoting object for the admin console, the text log, the sessions already there and the two
+    ''' threads that OnStop stops.
+    ''' </summary>
+    Protected Overrides Sub OnStart(ByVal args() As String)
+        Try
+            Call ParseStartupParameters(args)
+            TraceLog.TraceEvent("OnStart() event --- START", 3, TraceLog.EventTypeEnum.vbLogEventTypeInformation)
+
+            ExceptionHandler.Init()
+            Common.g_MainResource = New Resource.Main
+
+            Try
+                CheckLicenseProc()
+                CheckLicenseMode()
+            Catch ex As Exception
+                ExceptionHandler.HandleException(ex, "SolidAuditTS.OnStart", 666999, ExceptionHandler.ErrorTypeEnum.Fatal, Nothing)
+                StopMe()
+                Exit Sub
+            End Try
+
+            Common.bIsWinXP = (Environment.OSVersion.Platform = PlatformID.Win32NT And Environment.OSVersion.Version.Major = 5 And Environment.OSVersion.Version.Minor = 1)
+            Common.RdpListenPort = GetRdpListenPort()
+
+            TraceLog.TraceEvent("Opening database " & Common.DBFullFileName, 5, TraceLog.EventTypeEnum.vbLogEventTypeInformation)
+            Common.gMainDatalayer = New DataLayer(Common.DBFullFileName, "Admin")
+            Common.gMainDatalayer.Conn_Open()
+
+            Common.colClientSession = New Hashtable
+            Common.colClientSessionBack = New Hashtable
+            InitAttachProcToTS()
+
+            With Common.object1
+                .ClientSessions = Common.colClientSessionBack
+                .MainDatalayer = Common.gMainDatalayer
+                .Logger = Common.gLogger
+                .StatusLicense = Common.LicenseInfo.Status
+                .TraceLog = AddressOf TraceLog.TraceEvent2
+            End With
+            TraceLog.TraceEvent("RemotingServices.Marshal on tcp port " & REMOTING_PORT & ", URI " & REMOTING_URI, 5, TraceLog.EventTypeEnum.vbLogEventTypeInformation)
+            System.Runtime.Remoting.Channels.ChannelServices.RegisterChannel(New System.Runtime.Remoting.Channels.Tcp.TcpChannel(REMOTING_PORT), False)
+            RemotingServices.Marshal(Common.object1, REMOTING_URI)
+
+            Common.gLogger.StartLog()
+            LogConnectedSessions()
+            Common.gLogger.DB_Integrity(LogType.vbLogTS_DB_Integrity)
+
+            Dim oThreadProc As New Thread(AddressOf ThreadProc)
+            oThreadProc.Start()
+            oThreadLicenseCheck = New Thread(AddressOf ThreadLicenseCheck)
+            oThreadLicenseCheck.Start()
+
+            TraceLog.TraceEvent("Service started successfully.", 1, TraceLog.EventTypeEnum.vbLogEventTypeInformation)
+        Catch ex As Exception
+            ExceptionHandler.HandleException(ex, "SolidAuditTS.OnStart", 666999, ExceptionHandler.ErrorTypeEnum.Fatal, Nothing)
+            StopMe()
+        End Try
     End Sub
 
     ''' <summary>
@@ -776,11 +842,11 @@ Partial Public Class SolidAuditTS
         Common.LicenseInfo.LicenseQty = vLicense.LicenseQty
 
         Select Case Common.LicenseInfo.Status
-            Case StatusEnum.isHardwareMissMatchSE, StatusEnum.isNotInitialized
+            Case StatusEnum.isWaitingAuthFloppyDiskSE, StatusEnum.isNotInitializedSE
                 Throw New VB6Exception(666, Common.g_MainResource.Res.GetString("Message.License.NotInitialized"))
-            Case StatusEnum.isLicenseBlockedSE
+            Case StatusEnum.isBlockedSE
                 Throw New VB6Exception(667, Common.g_MainResource.Res.GetString("Message.License.Blocked"))
-            Case StatusEnum.isReactivationSE
+            Case StatusEnum.isChangedCuidSE
                 Throw New VB6Exception(668, Common.g_MainResource.Res.GetString("Message.License.ChangedCuid"))
             Case StatusEnum.isLicensedSE
                 TraceLog.TraceEvent("oLicense.Status->isLicensedSE", 10, TraceLog.EventTypeEnum.vbLogEventTypeInformation)
@@ -917,6 +983,49 @@ Partial Public Class SolidAuditTS
         End Try
     End Sub
 
+#End Region
+
+#Region " Licence timers "
+    ''' <summary>
+    ''' Uses up Minutes of the trial; once the trial is over the refusal is reported and the service
+    ''' stops itself.
+    ''' </summary>
+    Private Sub TrialCounter_Timer(ByVal Minutes As Integer)
+        TraceLog.TraceEvent("TrialCounter_Timer(" & Minutes & ")...", 5, TraceLog.EventTypeEnum.vbLogEventTypeInformation)
+
+        Dim vLicense As New ZalveDor.License.Main(ZalveDor.License.Main.ProductIdEnum.isSolidAudit_TS, "XXX", Nothing)
+        If vLicense.UpdateTrialPeriod(Minutes) Then
+            Common.LicenseInfo.Status = StatusEnum.isOutOfTrialSE
+            Common.object1.StatusLicense = Common.LicenseInfo.Status
+            ExceptionHandler.HandleException(New VB6Exception(670, Common.g_MainResource.Res.GetString("Message.License.isOutOfTrialSE")), "SolidAuditTS.TrialCounter_Timer", 670, ExceptionHandler.ErrorTypeEnum.Fatal, Nothing)
+            StopMe()
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Asks the master server for the licence status (a refusal is reported and the service goes on),
+    ''' then reads the stored status again. Anything but licensed or in trial stops the service.
+    ''' </summary>
+    Private Sub CheckLicenseStatusToMasterServer_Timer()
+        TraceLog.TraceEvent("CheckLicenseStatusToMasterServer_Timer...", 5, TraceLog.EventTypeEnum.vbLogEventTypeInformation)
+
+        Dim vLicense As New ZalveDor.License.Main(ZalveDor.License.Main.ProductIdEnum.isSolidAudit_TS, "XXX", Nothing)
+        Try
+            vLicense.StatusMaster(StatusMasterEnum.ProductActivateIdStatus, Common.LicenseInfo.Status = StatusEnum.isTrialModeSE)
+        Catch ex As Exception
+            ExceptionHandler.HandleException(ex, "SolidAuditTS.CheckLicenseStatusToMasterServer_Timer", 666999, ExceptionHandler.ErrorTypeEnum.Warning, Nothing)
+        End Try
+
+        Common.LicenseInfo.Status = vLicense.Status
+        Common.LicenseInfo.LicenseQty = vLicense.LicenseQty
+        Common.object1.StatusLicense = Common.LicenseInfo.Status
+        TraceLog.TraceEvent("oLicense.Status->" & Common.LicenseInfo.Status.ToString, 10, TraceLog.EventTypeEnum.vbLogEventTypeInformation)
+
+        If Common.LicenseInfo.Status <> StatusEnum.isLicensedSE And Common.LicenseInfo.Status <> StatusEnum.isTrialModeSE Then
+            TraceLog.TraceEvent("Licence no longer valid (" & Common.LicenseInfo.Status.ToString & "), stopping the service...", 1, TraceLog.EventTypeEnum.vbLogEventTypeWarning)
+            StopMe()
+        End If
+    End Sub
 #End Region
 
     ''' <summary>

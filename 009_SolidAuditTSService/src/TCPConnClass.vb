@@ -6,14 +6,14 @@ Imports SolidAuditTS.TextLogger
 ''' closed ones and carry per-link state forward.
 ''' </summary>
 Public Class TCPConnClass
-    Private mTCPConnection As New SolidAuditTS.Service.TcpConnectionClass
+    Private mTCPConnection As New Global.SolidAuditTS.Service.TcpConnectionClass
     Public Sub New()
     End Sub
     Public Sub Update_Connections()
-        Dim mTCPConnectionNew As New SolidAuditTS.Service.TcpConnectionClass
-        SolidAuditTS.Service.Tcp_Api.Refresh_TcpTables(mTCPConnectionNew)
+        Dim mTCPConnectionNew As New Global.SolidAuditTS.Service.TcpConnectionClass
+        Global.SolidAuditTS.Service.Tcp_Api.Refresh_TcpTables(mTCPConnectionNew)
         ' Bijwerken
-        Dim myTcp As SolidAuditTS.Service.TcpConnectionClass.TCPConnItem
+        Dim myTcp As Global.SolidAuditTS.Service.TcpConnectionClass.TCPConnItem
         For Each myTcp In mTCPConnectionNew
             ' Links match on local address, remote address and remote port. The local port is not
             ' part of the key. A match inherits its session flag and first-seen time, so a claimed
@@ -43,7 +43,7 @@ Public Class TCPConnClass
         Next
     End Sub
     Public Sub MarkTerminalServerConn(ByVal RemoteIP As String, ByVal RemotePort As Integer)
-        Dim myTcp As SolidAuditTS.Service.TcpConnectionClass.TCPConnItem
+        Dim myTcp As Global.SolidAuditTS.Service.TcpConnectionClass.TCPConnItem
         Dim i As Integer
         ' Item is 1-based here. Every link with this remote address and port is marked, not just
         ' the first.
@@ -61,7 +61,7 @@ Public Class TCPConnClass
     ''' RemotePort are returned unchanged.
     ''' </summary>
     Public Sub NewTerminalServerConn(ByVal ClientIPAddress As String, ByRef RemoteIP As String, ByRef RemotePort As Integer)
-        Dim myTcp As SolidAuditTS.Service.TcpConnectionClass.TCPConnItem
+        Dim myTcp As Global.SolidAuditTS.Service.TcpConnectionClass.TCPConnItem
         Dim myArray As Array = mTCPConnection.ArrayOrderByDate
         Dim i As Integer
         TraceLog.TraceEvent("NewTerminalServerConn::Count-> " & mTCPConnection.Count, 10, TraceLog.EventTypeEnum.vbLogEventTypeInformation)
