@@ -176,8 +176,8 @@ Partial Public Class SolidAuditTS
 
     ''' <summary>
     ''' Startup order: trace switch, machine facts for error reports, resources, then the licence
-    ''' check. A refusal is reported and the service stops itself before anything that needs the
-    ''' database or Terminal Services runs. Then the database, the Terminal Server handle, the
+    ''' check. A refusal, like any other failure, is reported and the service stops itself, so
+    ''' nothing that needs the database or Terminal Services runs. Then the database, the Terminal Server handle, the
     ''' remoting object for the admin console, the text log, the sessions already there and the two
     ''' threads that OnStop stops.
     ''' </summary>
@@ -189,14 +189,8 @@ Partial Public Class SolidAuditTS
             ExceptionHandler.Init()
             Common.g_MainResource = New Resource.Main
 
-            Try
-                CheckLicenseProc()
-                CheckLicenseMode()
-            Catch ex As Exception
-                ExceptionHandler.HandleException(ex, "SolidAuditTS.OnStart", 666999, ExceptionHandler.ErrorTypeEnum.Fatal, Nothing)
-                StopMe()
-                Exit Sub
-            End Try
+            CheckLicenseProc()
+            CheckLicenseMode()
 
             Common.bIsWinXP = (Environment.OSVersion.Platform = PlatformID.Win32NT And Environment.OSVersion.Version.Major = 5 And Environment.OSVersion.Version.Minor = 1)
             Common.RdpListenPort = GetRdpListenPort()
