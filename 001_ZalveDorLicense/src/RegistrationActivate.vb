@@ -151,10 +151,9 @@ Public Class RegistrationActivate
 
             Dim oMachineInfo As MachineInfo.MachineStuff = New MachineInfo.Main("XXX").MachineInfo
             Dim TrialMode As Boolean = (m_FormMode = FormModeEnum.TrialMode)
-            Dim TrialUniqueMachineId As String = m_License(GetUniqueIDTypeEnum.Trial)
-            Dim UniqueMachineId As String = TrialUniqueMachineId
-            If Not TrialMode Then UniqueMachineId = m_License(GetUniqueIDTypeEnum.License)
-            If Not m_TrialActivated Then TrialUniqueMachineId = Nothing
+            Dim UniqueMachineId As String = m_License(If(TrialMode, GetUniqueIDTypeEnum.Trial, GetUniqueIDTypeEnum.License))
+            Dim TrialUniqueMachineId As String = Nothing
+            If m_TrialActivated Then TrialUniqueMachineId = m_License(GetUniqueIDTypeEnum.Trial)
 
             oMasterServerConn = New ZalveDor.MasterServer.Conn.Main("XXX")
             Call oMasterServerConn.Connect()
