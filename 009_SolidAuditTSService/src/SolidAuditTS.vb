@@ -189,10 +189,10 @@ Partial Public Class SolidAuditTS
             ExceptionHandler.Init()
             Common.g_MainResource = New Resource.Main
 
+            Common.bIsWinXP = (Environment.OSVersion.Platform = PlatformID.Win32NT And Environment.OSVersion.Version.Major = 5 And Environment.OSVersion.Version.Minor = 1)
             CheckLicenseProc()
             CheckLicenseMode()
 
-            Common.bIsWinXP = (Environment.OSVersion.Platform = PlatformID.Win32NT And Environment.OSVersion.Version.Major = 5 And Environment.OSVersion.Version.Minor = 1)
             Common.RdpListenPort = GetRdpListenPort()
 
             TraceLog.TraceEvent("Opening database " & Common.DBFullFileName, 5, TraceLog.EventTypeEnum.vbLogEventTypeInformation)
