@@ -8,9 +8,11 @@ Imports ZalveDor.MachineInfo.Main
 Public Class LicenseTests
 
     Private m_Store As LicenseStoreFixture
+    Private m_Server As MasterServerFixture
 
-    Public Sub New(ByVal Store As LicenseStoreFixture)
+    Public Sub New(ByVal Store As LicenseStoreFixture, ByVal Server As MasterServerFixture)
         m_Store = Store
+        m_Server = Server
         m_Store.Clear()
     End Sub
 
@@ -85,21 +87,48 @@ Public Class LicenseTests
         Assert.False(oLicense.Blocked_Show())
     End Sub
 
+    <Fact>
+    Public Sub Activation_ReachesTheServer_AndStoresNothingOnItsRefusal()
+        Dim oThread As New Thread(
+            Sub()
+                Dim oMode As Form = Shown(Nothing)
+                oMode.Invoke(Sub() CType(oMode, SelectLicenseMode).Bt_OK.PerformClick())
+                Dim oDialog As RegistrationActivate = CType(Shown(oMode), RegistrationActivate)
+                oDialog.Invoke(Sub()
+                                   oDialog.Tx_User.Text = "Ann"
+                                   oDialog.Tx_Email.Text = "ann@acme.example"
+                               End Sub)
+                oDialog.BeginInvoke(Sub() oDialog.Bt_OK.PerformClick())
+                Dim oMessage As Form = Shown(oDialog)
+                oMessage.Invoke(Sub() oMessage.DialogResult = DialogResult.OK)
+                oDialog.Invoke(Sub() oDialog.DialogResult = DialogResult.Cancel)
+            End Sub)
+        oThread.IsBackground = True
+        oThread.Start()
+        NewLicense().StartLicensing()
+        Assert.True(m_Server.Printed("ACTIVATE_SESSION refused"))
+        Assert.Equal(Main.StatusEnum.isNotInitializedSE, NewLicense().Status)
+    End Sub
+
     Private Shared Sub CloseWhenShown(ByVal Result As DialogResult)
         Dim oThread As New Thread(
             Sub()
-                For i As Integer = 1 To 100
-                    Thread.Sleep(100)
-                    Dim oForm As Form = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Visible)
-                    If oForm IsNot Nothing Then
-                        oForm.Invoke(Sub() oForm.DialogResult = Result)
-                        Exit For
-                    End If
-                Next
+                Dim oForm As Form = Shown(Nothing)
+                oForm.Invoke(Sub() oForm.DialogResult = Result)
             End Sub)
         oThread.IsBackground = True
         oThread.Start()
     End Sub
+
+    ' Waits for a shown form other than the one given.
+    Private Shared Function Shown(ByVal Other As Form) As Form
+        For i As Integer = 1 To 100
+            Thread.Sleep(100)
+            Dim oForm As Form = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Visible AndAlso f IsNot Other)
+            If oForm IsNot Nothing Then Return oForm
+        Next
+        Return Nothing
+    End Function
 
 End Class
 
