@@ -151,7 +151,7 @@ Public Class RegistrationActivate
 
             Dim oMachineInfo As MachineInfo.MachineStuff = New MachineInfo.Main("XXX").MachineInfo
             Dim TrialMode As Boolean = (m_FormMode = FormModeEnum.TrialMode)
-            Dim UniqueMachineId As String = m_License(If(TrialMode, GetUniqueIDTypeEnum.Trial, GetUniqueIDTypeEnum.License))
+            Dim UniqueMachineId As String = m_License(CUIDType(TrialMode))
             Dim TrialUniqueMachineId As String = Nothing
             If m_TrialActivated Then TrialUniqueMachineId = m_License(GetUniqueIDTypeEnum.Trial)
 

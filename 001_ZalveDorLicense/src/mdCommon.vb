@@ -219,11 +219,6 @@ Friend Class License
         End Try
     End Sub
 
-    Private Function CUIDType(ByVal TrialMode As Boolean) As MachineInfo.Main.GetUniqueIDTypeEnum
-        If TrialMode Then Return MachineInfo.Main.GetUniqueIDTypeEnum.Trial
-        Return MachineInfo.Main.GetUniqueIDTypeEnum.License
-    End Function
-
 End Class
 
 Friend Module Common
@@ -232,6 +227,14 @@ Friend Module Common
     Public Const BLOCK_CODE_LICENSE As Integer = 99
 
     Public Const BASE_OFFSET As Integer = 100
+
+    ''' <summary>
+    ''' The machine ID a trial is bound to, or the one a licence is.
+    ''' </summary>
+    Public Function CUIDType(ByVal TrialMode As Boolean) As MachineInfo.Main.GetUniqueIDTypeEnum
+        If TrialMode Then Return MachineInfo.Main.GetUniqueIDTypeEnum.Trial
+        Return MachineInfo.Main.GetUniqueIDTypeEnum.License
+    End Function
 
     Private objMainResource As ResourceManager
     ''' <summary>
