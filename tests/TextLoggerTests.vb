@@ -27,4 +27,25 @@ Public Class TextLoggerTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub TextLogger_WhenSpaceIsShort_WritesTheNoticeAndTheEndBanner_AndStops()
+        ' A relative folder: the free-space query can't measure it and reports no free bytes.
+        Dim sFolder As String = Path.GetRandomFileName() & "/"
+        Directory.CreateDirectory(sFolder)
+        Try
+            SolidAuditTS.TextLogger.TextLogger.PathToLog = sFolder
+            Dim oLogger As New SolidAuditTS.TextLogger.TextLogger
+            SolidAuditTS.TextLogger.TextLogger.StartTextLogger()
+            oLogger.TextLoggerEvent("session event")
+            oLogger.TextLoggerEvent("after the stop")
+
+            Dim sLines() As String = File.ReadAllLines(sFolder & "TextLogger.log")
+            Assert.Equal(7, sLines.Length)
+            Assert.Contains("Not enought disk space to write this log. Diskspace: 0", sLines(3))
+            Assert.Contains("End SolidAuditTS logger", sLines(5))
+        Finally
+            Directory.Delete(sFolder, True)
+        End Try
+    End Sub
+
 End Class

@@ -26,15 +26,17 @@ Public Class TextLogger
     End Property
 
     Public Sub TextLoggerEvent(ByVal Text As String)
+        Dim LogFileNumber As Integer
         On Error GoTo Err
         If TraceStarted2Log = True Then
-            Dim LogFileNumber As Integer = StartTextLogger()
+            LogFileNumber = StartTextLogger()
             If GetDiskFreeSpace(PathToLog) > 5120 Then
                 PrintLine(LogFileNumber, Text)
             Else
                 PrintLine(LogFileNumber, Now.ToString("HH:mm:ss.ffff") & vbTab, "Not enought disk space to write this log. Diskspace: " & CStr(GetDiskFreeSpace(PathToLog)))
-                ' The end banner is written before this handle closes. Later events are skipped
-                ' until StartTextLogger runs again.
+                ' This handle is closed first, so StopTextLogger can open the log for the end
+                ' banner. Later events are skipped until StartTextLogger runs again.
+                FileClose(LogFileNumber)
                 StopTextLogger()
             End If
             FileClose(LogFileNumber)
@@ -44,6 +46,7 @@ Public Class TextLogger
         End If
         Exit Sub
 Err:
+        FileClose(LogFileNumber)
         Err.Raise(Err.Number, "TextLoggerEvent", Err.Description)
     End Sub
 
@@ -78,9 +81,10 @@ Err:
     End Function
 
     Public Sub StopTextLogger()
+        Dim LogFileNumber As Integer
         On Error GoTo Err
         If TraceStarted2Log = True Then
-            Dim LogFileNumber As Integer = StartTextLogger()
+            LogFileNumber = StartTextLogger()
             PrintLine(LogFileNumber, "--------------------------------------------------------------------------------------------")
             PrintLine(LogFileNumber, "--- End SolidAuditTS logger                                                                -")
             PrintLine(LogFileNumber, "--------------------------------------------------------------------------------------------")
@@ -91,6 +95,7 @@ Err:
         End If
         Exit Sub
 Err:
+        FileClose(LogFileNumber)
         Err.Raise(Err.Number, "StopTextLogger", Err.Description)
     End Sub
 
@@ -98,8 +103,6 @@ Err:
         PathStripToRoot(Path)
         Dim FreeBytesAvailable, TotalBytes, TotalFreeBytes As Long
         GetDiskFreeSpaceEx(Microsoft.VisualBasic.Left(Path, Len(Path) - 1), FreeBytesAvailable, TotalBytes, TotalFreeBytes)
-        ' The byte count is scaled by 10000 before the 5120 check. For example, 3 free bytes
-        ' return 30000.
-        Return FreeBytesAvailable * 10000
+        Return FreeBytesAvailable
     End Function
 End Class
