@@ -38,9 +38,9 @@ Public Class MachineInfoTests
         Dim sMHz As String = CpuInfo("cpu MHz")
         If sMHz <> "Not available" Then Assert.Equal(sMHz.Split("."c)(0), mi.GetCPU_GetSpeed())
 
-        ' MEMORYSTATUS holds 32-bit counts: above 2 GB a 32-bit program is told 2 GB.
+        ' The whole of the memory, also above 2 GB.
         Dim lTotal As Long = CLng(File.ReadAllLines("/proc/meminfo")(0).Split(" "c).Where(Function(s) s <> "")(1)) * 1024
-        Assert.Equal(CType(Math.Min(lTotal, Integer.MaxValue) / 1024 / 1024, Integer), mi.GetWindows_GetMemoryTotal())
+        Assert.Equal(CType(lTotal / 1024 / 1024, Integer), mi.GetWindows_GetMemoryTotal())
 
         Assert.Equal("No Service Pack Installed", mi.GetWindows_GetServicePackLevel())
         Assert.Equal("Internet Explorer 0.0.0", mi.GetWindows_IEVersion())

@@ -82,28 +82,28 @@ int GetDiskFreeSpaceExA(const char *directory, int64_t *freeToCaller, int64_t *t
     return 1;
 }
 
-/* MEMORYSTATUS as a 32-bit program sees it: DWORD fields, values above 2 GB reported as 2 GB. */
+/* MEMORYSTATUSEX: byte counts in 64 bits. */
 typedef struct {
-    uint32_t dwLength, dwMemoryLoad, dwTotalPhys, dwAvailPhys, dwTotalPageFile, dwAvailPageFile,
-             dwTotalVirtual, dwAvailVirtual;
-} MEMORYSTATUS;
+    uint32_t dwLength, dwMemoryLoad;
+    uint64_t ullTotalPhys, ullAvailPhys, ullTotalPageFile, ullAvailPageFile, ullTotalVirtual,
+             ullAvailVirtual, ullAvailExtendedVirtual;
+} MEMORYSTATUSEX;
 
-static uint32_t cap2g(unsigned long long v) { return v > 0x7FFFFFFFULL ? 0x7FFFFFFFU : (uint32_t)v; }
-
-void GlobalMemoryStatus(MEMORYSTATUS *m)
+int GlobalMemoryStatusEx(MEMORYSTATUSEX *m)
 {
     struct sysinfo si;
-    if (sysinfo(&si) != 0) return;
+    if (m == NULL || m->dwLength != sizeof *m || sysinfo(&si) != 0) return 0;
     unsigned long long unit = si.mem_unit ? si.mem_unit : 1;
     unsigned long long total = si.totalram * unit, avail = si.freeram * unit;
-    m->dwLength = sizeof *m;
     m->dwMemoryLoad = total ? (uint32_t)(100 - avail * 100 / total) : 0;
-    m->dwTotalPhys = cap2g(total);
-    m->dwAvailPhys = cap2g(avail);
-    m->dwTotalPageFile = cap2g(total + si.totalswap * unit);
-    m->dwAvailPageFile = cap2g(avail + si.freeswap * unit);
-    m->dwTotalVirtual = 0x7FFE0000U;
-    m->dwAvailVirtual = 0x7FFE0000U;
+    m->ullTotalPhys = total;
+    m->ullAvailPhys = avail;
+    m->ullTotalPageFile = total + si.totalswap * unit;
+    m->ullAvailPageFile = avail + si.freeswap * unit;
+    m->ullTotalVirtual = 0x7FFFFFFE0000ULL;
+    m->ullAvailVirtual = 0x7FFFFFFE0000ULL;
+    m->ullAvailExtendedVirtual = 0;
+    return 1;
 }
 
 typedef struct {
