@@ -1,4 +1,5 @@
 Imports System.Globalization
+Imports System.IO
 Imports System.Security.Cryptography
 Imports System.Text
 Imports System.Threading
@@ -57,6 +58,8 @@ Public Class RemotingTests
         Assert.False(m_Main.IsBlankPassword)
         Assert.False(m_Main.IsValidLoginUser("Admin", Hash("")))
         Assert.True(m_Main.IsValidLoginUser("Admin", Hash("s3cret")))
+        m_Main.ChangeAdminAccount(MD5Password:=Hash("other"))
+        Assert.True(m_Main.IsValidLoginUser("Admin", Hash("other")))
 
         Registry.LocalMachine.DeleteSubKeyTree(KEY)
         Assert.False(m_Main.IsValidLoginUser("Admin", Hash("")))
@@ -89,6 +92,40 @@ Public Class RemotingTests
         Assert.Equal("Ann", m_Main(SolidAuditTS.Remoting.Main.GetLicenseStatusEnum.UserNameLS))
         Assert.Equal("Acme", m_Main(SolidAuditTS.Remoting.Main.GetLicenseStatusEnum.CompanyNameLS))
         Assert.Equal("7", m_Main(SolidAuditTS.Remoting.Main.GetLicenseStatusEnum.LicenseQtyLS))
+    End Sub
+
+    ' The service's DataLayer, as RestoreDB reaches it, with a file but no Jet connection.
+    Public Class DatabaseFile
+        Public DBFullFileName As String
+        Public State As Integer
+        Public Sub Conn_Close()
+        End Sub
+        Public Sub Conn_Open()
+        End Sub
+    End Class
+
+    <Fact>
+    Public Sub RestoreDB_ReplacesTheDatabase_AndKeepsIt_WhenTheBackupIsMissing()
+        Dim sFolder As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
+        Directory.CreateDirectory(sFolder)
+        Try
+            Dim oData As New DatabaseFile With {.DBFullFileName = Path.Combine(sFolder, "SolidAuditTS.dat")}
+            File.WriteAllText(oData.DBFullFileName, "live")
+            File.WriteAllText(Path.Combine(sFolder, "backup.dat"), "backup")
+            m_Main.MainDatalayer = oData
+            Assert.ThrowsAny(Of Exception)(Sub() m_Main.RestoreDB(Path.Combine(sFolder, "missing.dat")))
+            Assert.Equal("live", File.ReadAllText(oData.DBFullFileName))
+            m_Main.RestoreDB(Path.Combine(sFolder, "backup.dat"))
+            Assert.Equal("backup", File.ReadAllText(oData.DBFullFileName))
+        Finally
+            Directory.Delete(sFolder, True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ClearInternalDataBase_AnswersFalse_WhenTheDatabaseFails()
+        m_Main.MainDatalayer = New SolidAuditTS.Service.DataLayer("SolidAuditTS.dat", "Admin")
+        Assert.False(m_Main.ClearInternalDataBase())
     End Sub
 
     <Fact>

@@ -335,6 +335,8 @@ Public Class Main
                 Connection_GA.Close()
                 AcessLog = aTable
             Catch ex As Exception
+                TraceLog.Invoke(ex.ToString(), 1, 0)
+                Throw
             Finally
                 If Not Connection_GA Is Nothing Then
                     Connection_GA.Close()
@@ -506,6 +508,8 @@ Public Class Main
                 LogConnection_GA.Close()
                 ConnectionLog = aTable
             Catch ex As Exception
+                TraceLog.Invoke(ex.ToString(), 1, 0)
+                Throw
             Finally
                 If Not LogConnection_GA Is Nothing Then
                     LogConnection_GA.Close()
@@ -587,7 +591,7 @@ Public Class Main
     Public Property EventLoggerMode(ByVal EventLoggerType As EventLoggerTypeEnum) As Boolean
         Get
             Dim rk As Microsoft.Win32.RegistryKey
-            Dim Value As String
+            Dim Value As Boolean
 
             rk = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\ZalveDor\SolidAuditTS")
             '
@@ -811,12 +815,14 @@ Public Class Main
             TraceLog.Invoke(vbTab & "Sleeping...", 5, 2)
             Thread.Sleep(1000)
 
+            TraceLog.Invoke(vbTab & "FileSystem.FileCopy(" & DestFullPathName & ", " & m_MainDatalayer.DBFullFileName & ")", 5, 2)
+            'The backup is copied beside the database first: one that can't be read leaves the database as it is
+            FileSystem.FileCopy(DestFullPathName, m_MainDatalayer.DBFullFileName & ".restore")
+
             If File.Exists(m_MainDatalayer.DBFullFileName) Then
                 FileSystem.Kill(m_MainDatalayer.DBFullFileName)
             End If
-
-            TraceLog.Invoke(vbTab & "FileSystem.FileCopy(" & DestFullPathName & ", " & m_MainDatalayer.DBFullFileName & ")", 5, 2)
-            FileSystem.FileCopy(DestFullPathName, m_MainDatalayer.DBFullFileName)
+            FileSystem.Rename(m_MainDatalayer.DBFullFileName & ".restore", m_MainDatalayer.DBFullFileName)
         Catch ex As Exception
             TraceLog.Invoke(ex.ToString(), 1, 0)
             Throw
@@ -854,8 +860,9 @@ Public Class Main
         '
         Try
             m_MainDatalayer.ClearDataBase()
-        Catch ex As Exception
             Return True
+        Catch ex As Exception
+            Return False
         End Try
     End Function
     '
@@ -876,7 +883,7 @@ Public Class Main
         '
         If Not rk Is Nothing Then
             Try
-                strAdminUser = "Admin"
+                strAdminUser = rk.GetValue("Username", "Admin")
                 Password = CType(rk.GetValue("MD5Password", Nothing), Byte())
                 If Password Is Nothing Then Password = cnMD5PasswordDefault
                 rk.Close()
@@ -905,8 +912,8 @@ Public Class Main
         '
         If Not rk Is Nothing Then
             Try
-                rk.SetValue("Username", UserName)
-                rk.SetValue("MD5Password", MD5Password)
+                If Not UserName Is Nothing Then rk.SetValue("Username", UserName)
+                If Not MD5Password Is Nothing Then rk.SetValue("MD5Password", MD5Password)
                 rk.Close()
                 TraceLog.Invoke("Main.ChangeAdminAccount(): Password & Username changed success!", 5, 2)
             Catch ex As Exception
