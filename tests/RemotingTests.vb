@@ -77,6 +77,11 @@ Public Class RemotingTests
             Thread.CurrentThread.CurrentUICulture = oCulture
             Assert.True(m_Main.AreYouThere())
             Assert.Equal("es-ES", Thread.CurrentThread.CurrentUICulture.Name)
+
+            ' The service stores the language on a fresh install too.
+            Registry.LocalMachine.DeleteSubKeyTree(KEY)
+            SolidAuditTS.Service.Common.LanguageMode = SolidAuditTS.Remoting.Main.LanguageSelectEnum.EnglishLS
+            Assert.Equal(0, m_Main.LanguageMode)
         Finally
             Thread.CurrentThread.CurrentUICulture = oCulture
         End Try

@@ -9,20 +9,24 @@ Public Class ServiceStartTests
         Store.Clear()
     End Sub
 
-    ' Runs the service as its users do, under mono-service, and returns the trace it wrote. Under
-    ' mono-service the base directory has no trailing separator, so the trace file name follows the
-    ' folder name directly.
+    ' The trace files of the service's code, run here or under mono-service. Under Mono the base
+    ' directory has no trailing separator, so the trace file name follows the folder name directly.
+    Private Shared Function TraceFiles() As String()
+        Dim sFolder As String = AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c)
+        Return Directory.GetFiles(Path.GetDirectoryName(sFolder), Path.GetFileName(sFolder) & "SolidAuditTSService.exe_TraceLog_*.log")
+    End Function
+
+    ' Runs the service as its users do, under mono-service, and returns the trace it wrote.
     Private Shared Function StartService(ByVal ParamArray Args() As String) As String
         Dim sFolder As String = AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c)
-        Dim sPattern As String = Path.GetFileName(sFolder) & "SolidAuditTSService.exe_TraceLog_*.log"
-        Dim sBefore() As String = Directory.GetFiles(Path.GetDirectoryName(sFolder), sPattern)
+        Dim sBefore() As String = TraceFiles()
         Dim sLock As String = Path.GetTempFileName()
         File.Delete(sLock)
         Dim oService As System.Diagnostics.Process = System.Diagnostics.Process.Start("mono-service", "--debug -l:" & sLock & " """ & Path.Combine(sFolder, "SolidAuditTSService.exe") & """ " & String.Join(" ", Args))
         Assert.True(oService.WaitForExit(60000))
         File.Delete(sLock)
         Dim sTrace As String = Nothing
-        For Each sFile As String In Directory.GetFiles(Path.GetDirectoryName(sFolder), sPattern).Except(sBefore)
+        For Each sFile As String In TraceFiles().Except(sBefore)
             sTrace &= File.ReadAllText(sFile)
             File.Delete(sFile)
         Next
@@ -42,6 +46,23 @@ Public Class ServiceStartTests
     <Fact>
     Public Sub Start_WithATraceLevelAbove10_TracesNothing()
         Assert.Null(StartService("-trace", "20"))
+    End Sub
+
+    <Fact>
+    Public Sub TraceLog_FirstEventAfterAStop_StartsANewFileAndWritesTheEvent()
+        Dim sBefore() As String = TraceFiles()
+        Try
+            TraceLog.StopTrace()
+            TraceLog.TraceEvent("first event", 0)
+            TraceLog.StopTrace()
+            Dim sText As String = File.ReadAllText(TraceFiles().Except(sBefore).Single())
+            Assert.Contains("INFORMATION" & vbTab & "first event", sText)
+            Assert.Contains("Trace stopped", sText)
+        Finally
+            For Each sFile As String In TraceFiles().Except(sBefore)
+                File.Delete(sFile)
+            Next
+        End Try
     End Sub
 
 End Class
@@ -71,6 +92,11 @@ Public Class ServiceRuleTests
         Next
         Assert.Equal(New Integer() {2, 3, 1}, oConnections.ArrayOrderByDate)
         Assert.Empty(New TcpConnectionClass().ArrayOrderByDate)
+    End Sub
+
+    <Fact>
+    Public Sub Add23hs_AddsTwentyThreeHoursFiftyNineMinutesAndSeconds()
+        Assert.Equal(#12/16/2026 10:29:59 AM#, New DataLayer("SolidAuditTS.dat", "Admin").Add23hs(#12/15/2026 10:30:00 AM#))
     End Sub
 
     <Fact>

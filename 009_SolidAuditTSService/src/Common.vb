@@ -44,9 +44,9 @@ Module Common
             End If
         End Get
         Set(ByVal Value As Remoting.Main.LanguageSelectEnum)
-            ' Opens the key for writing without creating it, so the key must already exist.
+            ' Opens the key for writing, creating it on a fresh install.
             ' Writing under HKLM needs administrative rights.
-            Dim RegKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\ZalveDor\SolidAuditTS", True)
+            Dim RegKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\ZalveDor\SolidAuditTS")
             RegKey.SetValue("Language", CInt(Value))
             RegKey.Close()
         End Set

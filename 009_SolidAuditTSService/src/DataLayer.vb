@@ -564,7 +564,7 @@ Public Class DataLayer
         If rsConnection.Read() Then
             Id_Connection = rsConnection.Item("Id")
             LoginTime = Common.ParseNull(rsConnection.Item("LoginTime"))
-            WinStationName = rsConnection.Item("WinStationName")
+            WinStationName = Common.ParseNull(rsConnection.Item("WinStationName"))
             SourceIpAddress = Common.ParseNull(rsConnection.Item("SourceIpAddress"))
             SourcePort = Common.ParseNull(rsConnection.Item("SourcePort"))
         End If
@@ -748,7 +748,7 @@ Public Class DataLayer
         End If
         If Id_ErrorLog <> 0 Then
             If CCond Then strSQL = strSQL & " AND" Else CCond = True
-            strSQL = strSQL & " (ErrorLog.Id = '" & Id_ErrorLog & "')"
+            strSQL = strSQL & " (ErrorLog.Id = " & Id_ErrorLog & ")"
         End If
         cmd = New OleDbCommand(strSQL, mvarConnection)
         cmd.CommandType = CommandType.Text
@@ -814,7 +814,7 @@ Public Class DataLayer
     Public Function Add23hs(ByVal myDate As Date) As Date
         Dim mydropsTime As Date
         mydropsTime = DateSerial(Year(myDate), Month(myDate), Day(myDate))
-        mydropsTime = CType(CStr(mydropsTime) & CStr(TimeSerial(Hour(myDate) + 23, Minute(myDate) + 59, Second(myDate) + 59)), Date)
+        mydropsTime = mydropsTime.AddTicks(TimeSerial(Hour(myDate) + 23, Minute(myDate) + 59, Second(myDate) + 59).Ticks)
 
         Return mydropsTime
     End Function

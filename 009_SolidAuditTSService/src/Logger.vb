@@ -117,7 +117,7 @@ Public Class Logger
             Common.gMainDatalayer.ConnectionEvents_A(Connection, Now, EventId, ClosingDescription)
         Next
 
-        oConnections = Nothing
+        oConnections.Clear()
     End Sub
 
     Private Sub AccessTraceOnStart(ByVal DateTime As Date, ByVal oClientSession As ClientSession, ByVal EventType As Integer, ByVal Description As String)

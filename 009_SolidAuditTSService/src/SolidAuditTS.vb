@@ -71,6 +71,7 @@ Partial Public Class SolidAuditTS
 
     Shared bClossing As Boolean
     Dim oThreadLicenseCheck As Thread
+    Dim oThreadProc As Thread
 
     Dim bClossingThreadLicenseCheck As Boolean
     Dim FirstCheckLicenseStatus As Boolean
@@ -218,7 +219,7 @@ Partial Public Class SolidAuditTS
             LogConnectedSessions()
             Common.gLogger.DB_Integrity(LogType.vbLogTS_DB_Integrity)
 
-            Dim oThreadProc As New Thread(AddressOf ThreadProc)
+            oThreadProc = New Thread(AddressOf ThreadProc)
             oThreadProc.Start()
             oThreadLicenseCheck = New Thread(AddressOf ThreadLicenseCheck)
             oThreadLicenseCheck.Start()
@@ -338,9 +339,9 @@ Partial Public Class SolidAuditTS
         Dim EventFlags As Int32
         WTS_Api.WTSWaitSystemEvent(Common.hServer, WTS_Api.WTS_EVENT_FLUSH, EventFlags)
 
-        ' Gives ThreadProc time to return from the wait before the server handle it uses is
-        ' closed.
-        Thread.Sleep(100)
+        ' Waits for ThreadProc to finish the events it is handling and leave its loop before the
+        ' server handle it uses is closed.
+        oThreadProc.Join()
 
         WTS_Api.WTSCloseServer(Common.hServer)
     End Sub
@@ -1045,7 +1046,7 @@ Partial Public Class SolidAuditTS
                             StrValueLcase = arg(i + 1)
                             If IsNumeric(StrValueLcase) Then
                                 If CDbl(StrValueLcase) > 0 And CDbl(StrValueLcase) <= 10 Then
-                                    TraceLog.StartTrace(CByte(StrValueLcase))
+                                    FileClose(TraceLog.StartTrace(CByte(StrValueLcase)))
                                     StartTraceAllowed = True
                                 End If
                             End If

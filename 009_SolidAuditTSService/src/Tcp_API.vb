@@ -15,6 +15,7 @@ Module Tcp_Api
     Private Const MIB_TCP_STATE_LAST_ACK As Long = 10
     Private Const MIB_TCP_STATE_TIME_WAIT As Long = 11
     Private Const MIB_TCP_STATE_DELETE_TCB As Long = 12
+    Private Const ERROR_INSUFFICIENT_BUFFER As Integer = 122
 
     ''' <summary>
     ''' Rows are read and stepped through using this layout. Its field sizes must match the native
@@ -23,9 +24,9 @@ Module Tcp_Api
     <StructLayoutAttribute(LayoutKind.Sequential, CharSet:=CharSet.Unicode)> _
     Private Structure MIB_TCPROW
         Public dwState As Integer
-        Public dwLocalAddr As IntPtr
+        Public dwLocalAddr As Integer
         Public dwLocalPort As Integer
-        Public dwRemoteAddr As IntPtr
+        Public dwRemoteAddr As Integer
         Public dwRemotePort As Integer
     End Structure
 
@@ -35,12 +36,12 @@ Module Tcp_Api
         ByVal bsort As Integer) As Integer
 
     Private Declare Function inet_ntoa Lib "wsock32" ( _
-        ByVal addr As IntPtr) As IntPtr
+        ByVal addr As Integer) As IntPtr
 
     Private Declare Function ntohs Lib "wsock32" _
         (ByVal addr As Integer) As Integer
 
-    Public Function GetInetStrFromPtr(ByVal Address As IntPtr) As String
+    Public Function GetInetStrFromPtr(ByVal Address As Integer) As String
         Return GetStrFromPtrA(inet_ntoa(Address))
     End Function
 
@@ -65,10 +66,12 @@ Module Tcp_Api
             'Code om de buffer te bepalen
             iReturn = GetTcpTable(TestArray(0), bufsize, 1)
             'Code om inhoud op te halen
-            ReDim TestArray2(bufsize - 1)
-            ' The first call, made with a zero size, only sets bufsize. This call fills the buffer
-            ' sized from it.
-            iReturn = GetTcpTable(TestArray2(0), bufsize, 1)
+            Do
+                ReDim TestArray2(bufsize - 1)
+                ' The first call, made with a zero size, only sets bufsize. This call fills the buffer
+                ' sized from it, again with the new size if connections were added in between.
+                iReturn = GetTcpTable(TestArray2(0), bufsize, 1)
+            Loop While iReturn = ERROR_INSUFFICIENT_BUFFER
             ' The buffer is pinned so its address stays fixed while rows are read through Marshal.
             pinnedArray = GCHandle.Alloc(TestArray2, GCHandleType.Pinned)
             Start_Address = pinnedArray.AddrOfPinnedObject()
@@ -77,7 +80,7 @@ Module Tcp_Api
             'Bepaal de offset van een rij
             structsize = Marshal.SizeOf(myTCPRow)
             'Verhoog het adres met 4, zodat we de eerste rij behandelen
-            Start_Address = New IntPtr(Start_Address.ToInt32 + 4%)
+            Start_Address = New IntPtr(Start_Address.ToInt64 + 4%)
             ' The table starts with a 4-byte row count, and rows follow it.
             For i = 1 To iRows
                 myTCPRow = CType(Marshal.PtrToStructure(Start_Address, GetType(MIB_TCPROW)), MIB_TCPROW)
@@ -92,7 +95,7 @@ Module Tcp_Api
                 If (myTCPRow.dwState = 5) And (LocalPort = 3389) Then
                     oTCP.Add(LocalIP, LocalPort, RemoteIP, RemotePort)
                 End If
-                Start_Address = New IntPtr(Start_Address.ToInt32 + structsize)
+                Start_Address = New IntPtr(Start_Address.ToInt64 + structsize)
             Next
 
             pinnedArray.Free()

@@ -40,13 +40,14 @@ Module TraceLog
                 Case EventTypeEnum.vbLogEventTypeInformation
                     Text = "INFORMATION" & vbTab & Trim(Text)
             End Select
-            ' Compares the scaled value from GetDiskFreeSpace. When space is short, the trace is
+            ' Compares the free bytes from GetDiskFreeSpace. When space is short, the trace is
             ' stopped, so the next call starts a new numbered file.
             If GetDiskFreeSpace(PathToLog) > 5 * 1024 Then
                 ' The timestamp is day-first and 24-hour, with four fractional digits.
                 PrintLine(Num2Write, Now.ToString("dd/MM/yyyy HH:mm:ss.ffff") & vbTab & Text)
             Else
                 PrintLine(Num2Write, Now.ToString("dd/MM/yyyy HH:mm:ss.ffff") & vbTab, "Not enought disk space to write this log. Diskspace: " & GetDiskFreeSpace(PathToLog))
+                FileClose(Num2Write)
                 StopTrace()
             End If
             FileClose(Num2Write)
@@ -57,6 +58,7 @@ Module TraceLog
 Error_Renamed:
         ' Re-raises with the original number, source and description so the caller sees the
         ' underlying error.
+        FileClose(Num2Write)
         Err.Raise(Err.Number, Err.Source, Err.Description)
 
     End Sub
@@ -85,6 +87,7 @@ Error_Renamed:
                 PrintLine(Num2Write, Now.ToString("dd/MM/yyyy HH:mm:ss.ffff") & vbTab & Text)
             Else
                 PrintLine(Num2Write, Now.ToString("dd/MM/yyyy HH:mm:ss.ffff") & vbTab, "Not enought disk space to write this log. Diskspace: " & GetDiskFreeSpace(PathToLog))
+                FileClose(Num2Write)
                 StopTrace()
             End If
             FileClose(Num2Write)
@@ -93,14 +96,15 @@ Error_Renamed:
         Exit Sub
 
 Error_Renamed:
+        FileClose(Num2Write)
         Err.Raise(Err.Number, Err.Source, Err.Description)
 
     End Sub
 
     ''' <summary>
     ''' On the first call after start or stop, searches for the lowest unused number: if
-    ''' _TraceLog_1.log exists, it tries _2, and so on. Later calls reopen the same file. The caller
-    ''' closes the returned file number.
+    ''' _TraceLog_1.log exists, it tries _2, and so on, and writes the start banner. Later calls
+    ''' reopen the same file. The caller closes the returned file number.
     ''' </summary>
     Public Function StartTrace(Optional ByVal TraceDetailLevel As Byte = 1) As Integer
         Dim Num2Write As Integer
@@ -132,7 +136,6 @@ Error_Renamed:
             PrintLine(Num2Write, "--------------------------------------------------------------------------------------------")
             PrintLine(Num2Write, "--- Start trace " & System.Diagnostics.FileVersionInfo.GetVersionInfo(System.Reflection.Assembly.GetExecutingAssembly.Location).FileName & " version " & System.Diagnostics.FileVersionInfo.GetVersionInfo(System.Reflection.Assembly.GetExecutingAssembly.Location).FileMajorPart & "." & System.Diagnostics.FileVersionInfo.GetVersionInfo(System.Reflection.Assembly.GetExecutingAssembly.Location).FileMinorPart & "." & System.Diagnostics.FileVersionInfo.GetVersionInfo(System.Reflection.Assembly.GetExecutingAssembly.Location).FileBuildPart)
             PrintLine(Num2Write, "--------------------------------------------------------------------------------------------")
-            FileClose(Num2Write)
             TraceStarted2Log = True
         End If
 
@@ -176,7 +179,7 @@ ErrorHandler:
         ' The last character of the path is dropped before the call. An empty path makes Left
         ' receive -1 and throw.
         GetDiskFreeSpaceEx(Left(Path, Len(Path) - 1), i, ii, iii)
-        GetDiskFreeSpace = i * 10000
+        GetDiskFreeSpace = i
 
     End Function
 

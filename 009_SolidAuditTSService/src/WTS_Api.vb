@@ -267,6 +267,7 @@ Module WTS_Api
         usrs = Nothing
 
         ret = LookupAccountSid(usrs, sID, usr, ulen, domn, dlen, snu)
+        If ret = 0 Then Return ""
 
         Return domn.Substring(0, dlen).Trim & "\" & usr.Substring(0, ulen).Trim
     End Function
