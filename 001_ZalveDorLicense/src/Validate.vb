@@ -37,7 +37,7 @@ Public Class Validate
             'Make sure it meets minimum length if one was specified
             If mvarComputed < mvarTextMin Then Throw New GeneralException(2004, Common.ParseErrorText(2004, CStr(mvarTextMin)), GeneralException.GeneralExceptionTypeEnum.Information)
         Else
-            Throw New GeneralException(2005, Common.ParseErrorText(2005, CStr(mvarTextMin)), GeneralException.GeneralExceptionTypeEnum.Information)
+            Throw New GeneralException(2005, Common.ParseErrorText(2005, CStr(mvarTextMax)), GeneralException.GeneralExceptionTypeEnum.Information)
         End If
     End Sub
 

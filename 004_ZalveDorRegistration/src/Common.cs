@@ -31,8 +31,8 @@ namespace ZalveDor.Registration
             }
             set
             {
-                // The key is opened writable because SetValue needs it.
-                RegistryKey oReg = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(@"SOFTWARE\ZalveDor\Registration", true);
+                // The key is opened writable because SetValue needs it, and created if it is missing.
+                RegistryKey oReg = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(@"SOFTWARE\ZalveDor\Registration");
                 oReg.SetValue("Language", (int)value);
                 oReg.Close();
             }
