@@ -54,7 +54,7 @@ Module Common
     Public oLogonArray As New LogonArray
     Public gLogger As New Logger
     Public g_MainResource As Resource.Main
-    Public object1 As New Remoting.Main
+    Public gRemotingMain As New Remoting.Main
     Public hServer As Integer
     Public bIsWinXP As Boolean
     Public colClientSession As Hashtable

@@ -15,7 +15,7 @@ Public Class Logger
     Private oConnections As New Collection
 
     Public Sub StartLog()
-        If Common.object1.EventLoggerMode(EventLoggerTypeEnum.TextLoggerELT) Then
+        If Common.gRemotingMain.EventLoggerMode(EventLoggerTypeEnum.TextLoggerELT) Then
             Try
                 StartModule(EventLoggerTypeEnum.TextLoggerELT)
             Catch ex As System.IO.IOException
@@ -32,7 +32,7 @@ Public Class Logger
     End Sub
 
     Public Sub StopLog()
-        If Common.object1.EventLoggerMode(EventLoggerTypeEnum.TextLoggerELT) Then
+        If Common.gRemotingMain.EventLoggerMode(EventLoggerTypeEnum.TextLoggerELT) Then
             StopModule(EventLoggerTypeEnum.TextLoggerELT)
         Else
             TraceLog.TraceEvent("Skipped Stop module: Text Logger...", 2, TraceLog.EventTypeEnum.vbLogEventTypeWarning)
@@ -44,7 +44,7 @@ Public Class Logger
     Public Sub StartModule(ByVal EventTypeLog As EventLoggerTypeEnum)
         Select Case EventTypeLog
             Case EventLoggerTypeEnum.TextLoggerELT
-                TextLogger.TextLogger.PathToLog = Common.object1.TextEventLoggerPath
+                TextLogger.TextLogger.PathToLog = Common.gRemotingMain.TextEventLoggerPath
                 TraceLog.TraceEvent("Starting module: Text Logger...", 5, TraceLog.EventTypeEnum.vbLogEventTypeInformation)
                 TextLogger.TextLogger.StartTextLogger()
                 TraceLog.TraceEvent("Started module: Text Logger (Path: " & TextLogger.TextLogger.PathToLog & " )", 5, TraceLog.EventTypeEnum.vbLogEventTypeInformation)

@@ -204,7 +204,7 @@ Partial Public Class SolidAuditTS
             Common.colClientSessionBack = New Hashtable
             InitAttachProcToTS()
 
-            With Common.object1
+            With Common.gRemotingMain
                 .ClientSessions = Common.colClientSessionBack
                 .MainDatalayer = Common.gMainDatalayer
                 .Logger = Common.gLogger
@@ -213,7 +213,7 @@ Partial Public Class SolidAuditTS
             End With
             TraceLog.TraceEvent("RemotingServices.Marshal on tcp port " & REMOTING_PORT & ", URI " & REMOTING_URI, 5, TraceLog.EventTypeEnum.vbLogEventTypeInformation)
             System.Runtime.Remoting.Channels.ChannelServices.RegisterChannel(New System.Runtime.Remoting.Channels.Tcp.TcpChannel(REMOTING_PORT), False)
-            RemotingServices.Marshal(Common.object1, REMOTING_URI)
+            RemotingServices.Marshal(Common.gRemotingMain, REMOTING_URI)
 
             Common.gLogger.StartLog()
             LogConnectedSessions()
@@ -240,7 +240,7 @@ Partial Public Class SolidAuditTS
         Try
             TraceLog.TraceEvent("OnStop() event --- START", 3, TraceLog.EventTypeEnum.vbLogEventTypeInformation)
             TraceLog.TraceEvent("RemotingServices.Disconnect...", 5, TraceLog.EventTypeEnum.vbLogEventTypeInformation)
-            RemotingServices.Disconnect(Common.object1)
+            RemotingServices.Disconnect(Common.gRemotingMain)
 
             TraceLog.TraceEvent("StopMainThread() Sub...", 5, TraceLog.EventTypeEnum.vbLogEventTypeInformation)
             StopMainThread()
@@ -558,7 +558,7 @@ Partial Public Class SolidAuditTS
         Common.colClientSessionBack = CType(Common.colClientSession.Clone, Hashtable)
         ' A fresh clone is published after every event. The table other processes read is
         ' therefore never the one cleared at the start of the next ProcessSystemEvent.
-        Common.object1.ClientSessions = Common.colClientSessionBack
+        Common.gRemotingMain.ClientSessions = Common.colClientSessionBack
         TraceLog.TraceEvent("ProcessSystemEvent() End   ============================================================", 5, TraceLog.EventTypeEnum.vbLogEventTypeInformation)
     End Sub
 
@@ -898,10 +898,9 @@ Partial Public Class SolidAuditTS
                             TraceLog.TraceEvent(vbTab & "Reporting to Master Server...", 2, TraceLog.EventTypeEnum.vbLogEventTypeInformation)
                             With mMasterServerConn
                                 ' A new GUID is made for every report row.
-                                Dim Guid As System.Guid = Guid.NewGuid
-                                Dim vInternetExplorer As String = Guid.ToString
+                                Dim vId_ErrorLog As String = System.Guid.NewGuid.ToString
                                 Dim vProductId As String = Common.LicenseInfo.ProductId
-                                Dim vId_Product As Int32 = 2
+                                Dim vId_ProductType As Int32 = Common.cnProductType
                                 Dim vId_ProductSubType As Int32 = CType(reader.Item("Id_ProductSubType"), Int32)
                                 Dim vId_ErrorType As Int32 = CType(reader.Item("Id_ErrorType"), Int32)
                                 Dim vDateTime As Date = CType(reader.Item("DateTime"), Date)
@@ -915,7 +914,7 @@ Partial Public Class SolidAuditTS
                                 Dim vMemory As Int32 = CType(reader.Item("Memory"), Int32)
                                 Dim vOS As String = Common.ParseNull(reader.Item("OS"))
 
-                                .ReportError(vInternetExplorer, vProductId, vId_Product, vId_ProductSubType, vId_ErrorType, vDateTime, vNumber, vDescription, vErrorProcedure, _
+                                .ReportError(vId_ErrorLog, vProductId, vId_ProductType, vId_ProductSubType, vId_ErrorType, vDateTime, vNumber, vDescription, vErrorProcedure, _
                                     vErrorSource, vAppVersion, vComments, vCPU, vMemory, vOS, CType(Common.ParseNull(reader.Item("IPAddress")), String), CType(reader.Item("InternetExplorer"), String), CType(reader.Item("MachineName"), String), _
                                     CType(reader.Item("Username"), String), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                             End With
@@ -991,7 +990,7 @@ Partial Public Class SolidAuditTS
         Dim vLicense As New ZalveDor.License.Main(ZalveDor.License.Main.ProductIdEnum.isSolidAudit_TS, "XXX", Nothing)
         If vLicense.UpdateTrialPeriod(Minutes) Then
             Common.LicenseInfo.Status = StatusEnum.isOutOfTrialSE
-            Common.object1.StatusLicense = Common.LicenseInfo.Status
+            Common.gRemotingMain.StatusLicense = Common.LicenseInfo.Status
             ExceptionHandler.HandleException(New VB6Exception(670, Common.g_MainResource.Res.GetString("Message.License.isOutOfTrialSE")), "SolidAuditTS.TrialCounter_Timer", 670, ExceptionHandler.ErrorTypeEnum.Fatal, Nothing)
             StopMe()
         End If
@@ -1013,7 +1012,7 @@ Partial Public Class SolidAuditTS
 
         Common.LicenseInfo.Status = vLicense.Status
         Common.LicenseInfo.LicenseQty = vLicense.LicenseQty
-        Common.object1.StatusLicense = Common.LicenseInfo.Status
+        Common.gRemotingMain.StatusLicense = Common.LicenseInfo.Status
         TraceLog.TraceEvent("oLicense.Status->" & Common.LicenseInfo.Status.ToString, 10, TraceLog.EventTypeEnum.vbLogEventTypeInformation)
 
         If Common.LicenseInfo.Status <> StatusEnum.isLicensedSE And Common.LicenseInfo.Status <> StatusEnum.isTrialModeSE Then

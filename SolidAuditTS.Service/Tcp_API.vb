@@ -92,7 +92,7 @@ Module Tcp_Api
                 RemotePort = ntohs(myTCPRow.dwRemotePort)
                 ' Only links in state 5 (established) on local port 3389 are kept. This leaves out
                 ' the listening socket and links that are closing.
-                If (myTCPRow.dwState = 5) And (LocalPort = 3389) Then
+                If (myTCPRow.dwState = MIB_TCP_STATE_ESTAB) And (LocalPort = 3389) Then
                     oTCP.Add(LocalIP, LocalPort, RemoteIP, RemotePort)
                 End If
                 Start_Address = New IntPtr(Start_Address.ToInt64 + structsize)

@@ -27,7 +27,7 @@ Module TraceLog
     Public Sub TraceEvent(ByVal Text As String, Optional ByVal Level As Byte = MAX_DEPTH_DETAIL_LEVEL, Optional ByVal EventType As EventTypeEnum = EventTypeEnum.vbLogEventTypeInformation)
         Dim Num2Write As Integer
 
-        On Error GoTo Error_Renamed
+        On Error GoTo ErrorHandler
 
         If Not Level > DetailLevel Then
             Num2Write = StartTrace()
@@ -55,7 +55,7 @@ Module TraceLog
 
         Exit Sub
 
-Error_Renamed:
+ErrorHandler:
         ' Re-raises with the original number, source and description so the caller sees the
         ' underlying error.
         FileClose(Num2Write)
@@ -70,7 +70,7 @@ Error_Renamed:
     Public Sub TraceEvent2(ByVal Text As String, ByVal Level As Byte, ByVal EventType As Byte)
         Dim Num2Write As Integer
 
-        On Error GoTo Error_Renamed
+        On Error GoTo ErrorHandler
 
         If Not Level > DetailLevel Then
             Num2Write = StartTrace()
@@ -95,7 +95,7 @@ Error_Renamed:
 
         Exit Sub
 
-Error_Renamed:
+ErrorHandler:
         FileClose(Num2Write)
         Err.Raise(Err.Number, Err.Source, Err.Description)
 
@@ -171,15 +171,15 @@ ErrorHandler:
     End Sub
 
     Private Function GetDiskFreeSpace(ByVal Path As String) As Long
-        Dim i As Long
-        Dim ii As Long
-        Dim iii As Long
+        Dim FreeBytesAvailable As Long
+        Dim TotalBytes As Long
+        Dim TotalFreeBytes As Long
 
         PathStripToRoot(Path)
         ' The last character of the path is dropped before the call. An empty path makes Left
         ' receive -1 and throw.
-        GetDiskFreeSpaceEx(Left(Path, Len(Path) - 1), i, ii, iii)
-        GetDiskFreeSpace = i
+        GetDiskFreeSpaceEx(Left(Path, Len(Path) - 1), FreeBytesAvailable, TotalBytes, TotalFreeBytes)
+        GetDiskFreeSpace = FreeBytesAvailable
 
     End Function
 

@@ -337,7 +337,7 @@ Public Class VB6Exception
 
     Overrides ReadOnly Property Message() As String
         Get
-            Return CType(m_Message, String)
+            Return m_Message
         End Get
     End Property
 End Class
