@@ -234,11 +234,11 @@ Public Class Main
         End Get
     End Property
     '
-    Private Function FormatDataTime(ByVal myEnumerator As Object) As String
-        If myEnumerator Is Nothing Then
-            Return myEnumerator
+    Private Function FormatDataTime(ByVal DateValue As Object) As String
+        If DateValue Is Nothing Then
+            Return DateValue
         End If
-        Return CDate(myEnumerator).ToString("G", DateTimeFormatInfo.InvariantInfo)
+        Return CDate(DateValue).ToString("G", DateTimeFormatInfo.InvariantInfo)
     End Function
     '
     Private Function FormatDisconnectTime(ByVal myEnumerator As Object) As String
@@ -603,7 +603,7 @@ Public Class Main
                 End Select
                 '
                 rk.Close()
-                Return CBool(Value)
+                Return Value
                 '
             Else
                 rk = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\ZalveDor\SolidAuditTS")
@@ -929,14 +929,12 @@ Public Class Main
     Private ReadOnly Property Get_Admin_MD5Password() As Byte()
         Get
             Dim rk As Microsoft.Win32.RegistryKey
-            Dim strAdminUser As String
             Dim Password As Byte()
             '
             rk = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\ZalveDor\SolidAuditTS")
             '
             If Not rk Is Nothing Then
                 Try
-                    strAdminUser = "Admin"
                     Password = CType(rk.GetValue("MD5Password", Nothing), Byte())
                     If Password Is Nothing Then Password = cnMD5PasswordDefault
                     rk.Close()
