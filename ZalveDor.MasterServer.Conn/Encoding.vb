@@ -201,8 +201,8 @@ Friend Class Encoding
 	End Function
 	
 	
-	Public Function DeEncode(ByVal strIN As String) As String
-		DeEncode = DecodeStr64(strIN)
+	Public Function Decode(ByVal strIN As String) As String
+		Decode = DecodeStr64(strIN)
 	End Function
 	
 End Class

@@ -174,7 +174,7 @@ ByVal IPAddress As String, ByVal InternetExplorer As String, ByVal MachineName A
 			Case "ACTIVATE_SESSION"
 				RequireArguments(cmdData, 4, strData)
 				Debug.WriteLine(cmdData(0) & " [" & cmdData(1) & "] recevied from Server...")
-				Cl_ActivateSeccion(cmdData(1), cmdData(2), cmdData(3), CType(cmdData(4), Byte))
+				Cl_ActivateSession(cmdData(1), cmdData(2), cmdData(3), CType(cmdData(4), Byte))
 			Case "LICENSE_STATUS"
 				RequireArguments(cmdData, 2, strData)
 				Debug.WriteLine(cmdData(0) & " [" & cmdData(1) & "] recevied from Server...")
@@ -213,9 +213,9 @@ ByVal IPAddress As String, ByVal InternetExplorer As String, ByVal MachineName A
 	End Sub
 	
 	Private Function ReceiveData(ByRef Value As String) As Boolean
-		Dim m_DataArrival As Dart.PowerTCP.SslSockets.Segment = m_tcpWinsock.Receive()
-		If m_DataArrival.Count > 0 Then
-			Value = m_DataArrival.ToString
+		Dim DataArrival As Dart.PowerTCP.SslSockets.Segment = m_tcpWinsock.Receive()
+		If DataArrival.Count > 0 Then
+			Value = DataArrival.ToString
 			ReceiveData = True
 		Else
 			Value = Nothing
@@ -227,7 +227,7 @@ ByVal IPAddress As String, ByVal InternetExplorer As String, ByVal MachineName A
 	End Sub
 	
 	
-	Private Sub Cl_ActivateSeccion(ByVal ProductActivateStatus As String, ByVal ProductUserLicenseQty As String, ByVal IdProduct As String, ByVal TrialDays As Byte)
+	Private Sub Cl_ActivateSession(ByVal ProductActivateStatus As String, ByVal ProductUserLicenseQty As String, ByVal IdProduct As String, ByVal TrialDays As Byte)
 		
 		ReDim m_ResultVariants(4)
 		m_ResultVariants(0) = CInt(ProductActivateStatus)
@@ -251,7 +251,7 @@ ByVal IPAddress As String, ByVal InternetExplorer As String, ByVal MachineName A
 	Private Sub Cl_Error(ByVal ErrorCode As Integer, ByVal ErrorDesc As String)
 		Dim E As New Encoding
 		ErrorNumber = ErrorCode
-		ErrorDescr = E.DeEncode(ErrorDesc)
+		ErrorDescr = E.Decode(ErrorDesc)
 		Throw New GeneralException(ErrorNumber, ErrorDescr)
 	End Sub
 	
