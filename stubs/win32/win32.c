@@ -1,6 +1,6 @@
 /*
  * Stand-in for the Windows DLLs that the code declares (kernel32, shlwapi, iphlpapi) and for the
- * third-party GetCPU.dll. Only the entry points that a job reaches are here, each doing its work
+ * third-party GetCPU.dll. Only the entry points that the code calls are here, each doing its work
  * from Linux: statvfs, sysinfo, uname, getifaddrs, /proc/mounts and /proc/cpuinfo. Mono maps the
  * DLL names to this library through the dllmap entries in each assembly's .config file.
  */
